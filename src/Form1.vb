@@ -93,6 +93,11 @@ Public Class Form1
 
     Public Sub loadStarter()
         Try
+            Call loadFTPSettings()
+        Catch ex As Exception
+            Call SaveErrorLog("Load FTP Settings Component", "Failed to Load Settings)", ex.Message)
+        End Try
+        Try
             Call loadSettingsXML()
         Catch ex As Exception
             Call SaveErrorLog("Load Settings XML Component", "Failed to Load Settings)", ex.Message)
@@ -104,20 +109,21 @@ Public Class Form1
         End Try
         Me.incremental = False
         Try
-            Call loadFTPSettings()
-        Catch ex As Exception
-            Call SaveErrorLog("Load FTP Settings Component", "Failed to Load Settings)", ex.Message)
-        End Try
-        Try
             Call backupStarter()
         Catch ex As Exception
             Call SaveErrorLog("Backup Starter Component", "Failed to Start Backup Starter)", ex.Message)
         End Try
         Try
             If Me.carbonCopy = True Then
+                Call copyDir()
             End If
         Catch
 
+        End Try
+        Try
+            Call sendEmailChecker()
+        Catch ex As Exception
+            Call SaveErrorLog("Email Checker Component", "Failed to Send Email)", ex.Message)
         End Try
     End Sub
 
@@ -404,16 +410,16 @@ Public Class Form1
                 Me.lblFTPName.Text = "Transfer in Progress"
                 Me.wbFTP.Enabled = True
                 Me.wbFTP.StartWaiting()
-                Me.lblFTPEnabled.Enabled = True
+                Me.lblFTPProgress.Enabled = True
                 Me.TimerFTPLabel.Enabled = True
             Else
                 Me.lblFTPName.Text = ""
                 Me.wbFTP.Enabled = False
                 Me.wbFTP.EndWaiting()
-                Me.lblFTPEnabled.Enabled = False
-                Me.lblFTPEnabled.Text = "Ready"
+                Me.lblFTPProgress.Enabled = False
+                Me.lblFTPProgress.Text = "Ready"
                 Me.TimerFTPLabel.Enabled = False
-                Me.lblFTPEnabled.Visible = True
+                Me.lblFTPProgress.Visible = True
             End If
         Catch
         End Try
