@@ -38,10 +38,7 @@ Namespace Chilkat
             End Try
         End Function
 
-        Public Property Tag() As String
-            Get
-                Return node.Name
-            End Get
+        Public WriteOnly Property Tag() As String
             Set(ByVal value As String)
                 Dim renamed As System.Xml.XmlElement = node.OwnerDocument.CreateElement(value)
                 Do While node.HasChildNodes
@@ -52,12 +49,7 @@ Namespace Chilkat
             End Set
         End Property
 
-        Public Property Encoding() As String
-            Get
-                Dim declaration = TryCast(node.OwnerDocument.FirstChild, System.Xml.XmlDeclaration)
-                If declaration Is Nothing Then Return "utf-8"
-                Return declaration.Encoding
-            End Get
+        Public WriteOnly Property Encoding() As String
             Set(ByVal value As String)
                 Dim doc As System.Xml.XmlDocument = node.OwnerDocument
                 If TypeOf doc.FirstChild Is System.Xml.XmlDeclaration Then doc.RemoveChild(doc.FirstChild)

@@ -124,8 +124,6 @@ Module SqlServerStandIn
                             Execute(Encoding.Unicode.GetString(data, headers, data.Length - headers), New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase), reply)
                         Case 3
                             Rpc(data, reply)
-                        Case 6
-                            reply.Done(&H20, 0)
                         Case Else
                             reply.Message(TokenError, 50000, 16, "The SQL Server stand-in does not support TDS messages of type " & type & ".")
                             reply.Done(DoneError, 0)
@@ -181,10 +179,8 @@ Module SqlServerStandIn
             Return False
         End If
         reply.EnvChange(1, "master")
-        reply.EnvChange(2, "us_english")
         reply.EnvChange(4, "4096")
         reply.Body.Write(New Byte() {&HE3, 8, 0, 7, 5, 9, 4, &HD0, 0, &H34, 0})
-        reply.Message(TokenInfo, 5701, 0, "Changed database context to 'master'.")
         Dim program As String = "SQL Server stand-in"
         reply.Body.Write(CByte(&HAD))
         reply.Body.Write(CUShort(1 + 4 + 1 + program.Length * 2 + 4))
@@ -231,34 +227,16 @@ Module SqlServerStandIn
         End If
     End Sub
 
-    ' One character-type parameter value; NVARCHAR(MAX) comes in chunks.
+    ' One NVARCHAR parameter value.
     Private Function ReadValue(ByVal data As Byte(), ByRef position As Integer) As String
-        Dim type As Byte = data(position)
-        If type <> &HE7 AndAlso type <> &HEF AndAlso type <> &HA7 AndAlso type <> &HAF Then
-            Throw New NotSupportedException("The SQL Server stand-in takes only character parameters, not type " & type & ".")
+        If data(position) <> &HE7 OrElse BitConverter.ToUInt16(data, position + 1) = &HFFFF Then
+            Throw New NotSupportedException("The SQL Server stand-in takes only NVARCHAR parameters up to 4000 characters.")
         End If
-        Dim text As Encoding = If(type = &HE7 OrElse type = &HEF, Encoding.Unicode, Encoding.GetEncoding(28591))
-        Dim maxLength As Integer = BitConverter.ToUInt16(data, position + 1)
-        position += 8
-        Dim bytes As New IO.MemoryStream
-        If maxLength = &HFFFF Then
-            Dim total As Long = BitConverter.ToInt64(data, position)
-            position += 8
-            Do
-                Dim chunk As Integer = BitConverter.ToInt32(data, position)
-                bytes.Write(data, position + 4, chunk)
-                position += 4 + chunk
-                If chunk = 0 Then Exit Do
-            Loop
-            If total = -1 Then Return Nothing
-        Else
-            Dim length As Integer = BitConverter.ToUInt16(data, position)
-            position += 2
-            If length = &HFFFF Then Return Nothing
-            bytes.Write(data, position, length)
-            position += length
-        End If
-        Return text.GetString(bytes.ToArray())
+        Dim length As Integer = BitConverter.ToUInt16(data, position + 8)
+        position += 10
+        If length = &HFFFF Then Return Nothing
+        position += length
+        Return Encoding.Unicode.GetString(data, position - length, length)
     End Function
 
     ' A parameter, a quoted string, a bracketed or a plain name.
