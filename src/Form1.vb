@@ -45,6 +45,7 @@ Public Class Form1
     Private ftpRemoteFilename As String
     Private ftpRemoteFilename2 As String
     Private ftpStarted As Boolean
+    Private zipSucceeded As Boolean
     Private BackedFileName As String
     Private BackedFileNameShort As String
     Private BackedupLogName As String
@@ -101,6 +102,7 @@ Public Class Form1
             Call loadSettingsXML()
         Catch ex As Exception
             Call SaveErrorLog("Load Settings XML Component", "Failed to Load Settings)", ex.Message)
+            Exit Sub
         End Try
         Try
             Call connstring()
@@ -159,6 +161,7 @@ Public Class Form1
         Catch ex As Exception
             Call SaveErrorLog("Settings Component", "Failed to Load Settings)", ex.Message)
             AccessControlExit()
+            Throw
         End Try
     End Sub
 
@@ -494,7 +497,7 @@ Public Class Form1
             Return plaintext
         Catch ex As Exception
             Call SaveErrorLog("Decrypt Component", "Failed Decryption)", ex.Message)
-            Return False
+            Throw
         End Try
     End Function
 
@@ -522,6 +525,7 @@ Public Class Form1
             tempXMLCheck.LoadXmlFile(AppDomain.CurrentDomain.BaseDirectory() & "\Bin\Config\database.xml")
             Dim returnedXmlNode As Chilkat.Xml = tempXMLCheck.FirstChild
             Do Until returnedXmlNode Is Nothing
+                If doftpnow.IsAlive = True Then doftpnow.Join()
                 dbIsSimple = False
                 Dim tempdbName As String
                 tempdbName = ""
@@ -654,18 +658,22 @@ Public Class Form1
                         Me.dozipnow = New Thread(AddressOf zipme)
                         Me.dozipnow.Start()
                         dozipnow.Join()
-                        Me.Invoke(work, New Object() {"Compressing and Encrypting Completed Successfully for " & dbName})
-                        Me.SaveTextToFile("Compressing and Encrypting Complete - " + DateTime.Now.Month.ToString + "/" + DateTime.Now.Day.ToString + "/" + DateTime.Now.Year.ToString + " " + DateTime.Now.Hour.ToString + ":" + DateTime.Now.Minute.ToString + ":" + DateTime.Now.Second.ToString)
-                        Call cleanupbakfiles()
+                        If Me.zipSucceeded = True Then
+                            Me.Invoke(work, New Object() {"Compressing and Encrypting Completed Successfully for " & dbName})
+                            Me.SaveTextToFile("Compressing and Encrypting Complete - " + DateTime.Now.Month.ToString + "/" + DateTime.Now.Day.ToString + "/" + DateTime.Now.Year.ToString + " " + DateTime.Now.Hour.ToString + ":" + DateTime.Now.Minute.ToString + ":" + DateTime.Now.Second.ToString)
+                            Call cleanupbakfiles()
+                        End If
                     Else
                         Me.Invoke(work, New Object() {"Compressing .bak files for " & dbName & vbNewLine & "     This process can take upto 50 minutes to complete. "})
                         Me.SaveTextToFile("Starting Compression process - " + DateTime.Now.Month.ToString + "/" + DateTime.Now.Day.ToString + "/" + DateTime.Now.Year.ToString + " " + DateTime.Now.Hour.ToString + ":" + DateTime.Now.Minute.ToString + ":" + DateTime.Now.Second.ToString)
                         Me.dozipnow = New Thread(AddressOf zipme)
                         Me.dozipnow.Start()
                         dozipnow.Join()
-                        Me.Invoke(work, New Object() {"Compressing Completed Successfully for " & dbName})
-                        Me.SaveTextToFile("Compression Complete - " + DateTime.Now.Month.ToString + "/" + DateTime.Now.Day.ToString + "/" + DateTime.Now.Year.ToString + " " + DateTime.Now.Hour.ToString + ":" + DateTime.Now.Minute.ToString + ":" + DateTime.Now.Second.ToString)
-                        Call cleanupbakfiles()
+                        If Me.zipSucceeded = True Then
+                            Me.Invoke(work, New Object() {"Compressing Completed Successfully for " & dbName})
+                            Me.SaveTextToFile("Compression Complete - " + DateTime.Now.Month.ToString + "/" + DateTime.Now.Day.ToString + "/" + DateTime.Now.Year.ToString + " " + DateTime.Now.Hour.ToString + ":" + DateTime.Now.Minute.ToString + ":" + DateTime.Now.Second.ToString)
+                            Call cleanupbakfiles()
+                        End If
                     End If
                 ElseIf (Me.encryption = True) Then
                     Me.Invoke(work, New Object() {"Encrypting .bak files for " & dbName & vbNewLine & "     This process can take upto 50 minutes to complete. "})
@@ -674,9 +682,11 @@ Public Class Form1
                     Me.dozipnow.Start()
                     dozipnow.Join()
                     threadCount = threadCount + 1
-                    Me.Invoke(work, New Object() {"Encryption Completed Successfully for " & dbName})
-                    Me.SaveTextToFile("Encrypting Complete - " + DateTime.Now.Month.ToString + "/" + DateTime.Now.Day.ToString + "/" + DateTime.Now.Year.ToString + " " + DateTime.Now.Hour.ToString + ":" + DateTime.Now.Minute.ToString + ":" + DateTime.Now.Second.ToString)
-                    Call cleanupbakfiles()
+                    If Me.zipSucceeded = True Then
+                        Me.Invoke(work, New Object() {"Encryption Completed Successfully for " & dbName})
+                        Me.SaveTextToFile("Encrypting Complete - " + DateTime.Now.Month.ToString + "/" + DateTime.Now.Day.ToString + "/" + DateTime.Now.Year.ToString + " " + DateTime.Now.Hour.ToString + ":" + DateTime.Now.Minute.ToString + ":" + DateTime.Now.Second.ToString)
+                        Call cleanupbakfiles()
+                    End If
                 End If
                 Me.Invoke(work, New Object() {"Starting folder cleanup for " & dbName})
                 Me.SaveTextToFile("Starting folder clean up - " + DateTime.Now.Month.ToString + "/" + DateTime.Now.Day.ToString + "/" + DateTime.Now.Year.ToString + " " + DateTime.Now.Hour.ToString + ":" + DateTime.Now.Minute.ToString + ":" + DateTime.Now.Second.ToString)
@@ -786,9 +796,11 @@ Public Class Form1
                 sqlConn.Close()
                 Return recoveryMod
             Catch ex As Exception
+                sqlConn.Close()
                 Return False
             End Try
         Catch ex As Exception
+            Return ""
         End Try
     End Function
 
@@ -1068,6 +1080,7 @@ Public Class Form1
 
     Public Sub zipme()
         Try
+            Me.zipSucceeded = False
             Dim compressOn As gbCompressDelegate
             compressOn = New gbCompressDelegate(AddressOf compressGBController)
             Me.Invoke(compressOn, New Object() {True})
@@ -1100,6 +1113,7 @@ Public Class Form1
                 Me.Invoke(compressOn, New Object() {False})
                 Exit Sub
             End If
+            Me.zipSucceeded = True
             Me.Invoke(compressOn, New Object() {False})
         Catch ex As Exception
             Dim compressOff As gbCompressDelegate
@@ -1310,6 +1324,7 @@ Public Class Form1
             success = ftp.ChangeRemoteDir(Me.ftpFolder)
             If success = False Then
                 SaveErrorLog("FTP Component", "Navigate to Remote Folder failed", ftp.LastErrorText)
+                ftp.Disconnect()
                 Exit Sub
             End If
             Dim localFilePath As String
@@ -1320,6 +1335,7 @@ Public Class Form1
                 success = ftp.PutFile(localFilePath, remoteFilename)
                 If success = False Then
                     SaveErrorLog("FTP Component", "Transfer failed", ftp.LastErrorText)
+                    ftp.Disconnect()
                     Exit Sub
                 End If
             Catch ex As Exception
@@ -1332,6 +1348,7 @@ Public Class Form1
                     success = ftp.PutFile(Me.ftpFileToSend2, Me.ftpRemoteFilename2)
                     If success = False Then
                         SaveErrorLog("FTP Component", "Transfer failed", ftp.LastErrorText)
+                        ftp.Disconnect()
                         Exit Sub
                     End If
                 End If
@@ -1354,12 +1371,6 @@ Public Class Form1
             End If
         Catch ex As Exception
         End Try
-        If Me.lblCompressReady.Visible = True Then
-            Me.lblCompressReady.Visible = False
-            Me.lblCompressReady.Text = "Working....."
-        Else
-            Me.lblCompressReady.Visible = True
-        End If
     End Sub
 
     Private Sub TimerFTPLabel_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TimerFTPLabel.Tick

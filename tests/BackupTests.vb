@@ -80,14 +80,17 @@ Public Class BackupTests
     End Sub
 
     <Fact>
-    Public Sub RefusedLoginIsLogged()
+    Public Sub RefusedLoginFailsEveryListedDatabase()
         Using h As New Harness()
             h.StartSql()
             h.Values("password") = "wrong"
-            h.WriteConfig("FullDb")
+            h.WriteConfig("FullDb", "SimpleDb")
             h.Show()
-            h.WaitFor(Function() Harness.LogHas("errorLog.xml", "<component>Backup Starter Component</component>"))
-            Assert.False(Directory.Exists(h.Work & "/backups/FullDb") AndAlso Directory.GetFiles(h.Work & "/backups/FullDb", "*.bak").Any())
+            h.WaitDone()
+            Assert.Contains("FullDb failed to completed.", h.Text("tbInfoWindow"))
+            Assert.Contains("SimpleDb failed to completed.", h.Text("tbInfoWindow"))
+            Assert.True(Harness.LogHas("History.xml", "<dbstatus>False</dbstatus>"))
+            Assert.Empty(Directory.GetFiles(h.Work & "/backups/FullDb", "*.bak"))
         End Using
     End Sub
 End Class
