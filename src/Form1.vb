@@ -740,30 +740,30 @@ Public Class Form1
 
     Public Sub backupMover()
         Try
-            Dim ftpFileToSend2 As String = Me.tempFolder & "\" & Me.BackedFileNameShort & ".esb"
-            Dim ftpFileToSend As String = Me.pathforbackup & "\" & Me.BackedFileNameShort & ".esb"
-            Dim backupfile1 As String = Me.tempFolder & "\" & Me.BackedFileName
-            Dim backupfile1a As String = Me.pathforbackup & "\" & Me.BackedFileName
-            Dim backupfile2 As String = Me.tempFolder & "\" & Me.BackedupLogName
-            Dim backupfile2a As String = Me.pathforbackup & "\" & Me.BackedupLogName
-            If IO.File.Exists(ftpFileToSend2) Then
+            Dim tempEsbFile As String = Me.tempFolder & "\" & Me.BackedFileNameShort & ".esb"
+            Dim backupEsbFile As String = Me.pathforbackup & "\" & Me.BackedFileNameShort & ".esb"
+            Dim tempBakFile As String = Me.tempFolder & "\" & Me.BackedFileName
+            Dim backupBakFile As String = Me.pathforbackup & "\" & Me.BackedFileName
+            Dim tempTrnFile As String = Me.tempFolder & "\" & Me.BackedupLogName
+            Dim backupTrnFile As String = Me.pathforbackup & "\" & Me.BackedupLogName
+            If IO.File.Exists(tempEsbFile) Then
                 Try
-                    IO.File.Move(ftpFileToSend2, ftpFileToSend)
+                    IO.File.Move(tempEsbFile, backupEsbFile)
                 Catch ex As Exception
                     Call SaveErrorLog("File Mover Component", "Failed to move Backups from temp directory to backup directory", ex.Message)
                 End Try
             End If
-            If IO.File.Exists(backupfile1) Then
+            If IO.File.Exists(tempBakFile) Then
                 Try
-                    IO.File.Move(backupfile1, backupfile1a)
+                    IO.File.Move(tempBakFile, backupBakFile)
                 Catch ex As Exception
                     Call SaveErrorLog("File Mover Component", "Failed to move Backups from temp directory to backup directory", ex.Message)
                 End Try
 
             End If
-            If IO.File.Exists(backupfile2) Then
+            If IO.File.Exists(tempTrnFile) Then
                 Try
-                    IO.File.Move(backupfile2, backupfile2a)
+                    IO.File.Move(tempTrnFile, backupTrnFile)
                 Catch ex As Exception
                     Call SaveErrorLog("File Mover Component", "Failed to move Backups from temp directory to backup directory", ex.Message)
                 End Try
@@ -1128,13 +1128,13 @@ Public Class Form1
 
     Public Sub cleanupbakfiles()
         Try
-            Dim backupfile1 As String = Me.tempFolder & "\" & Me.BackedFileName
-            Dim backupfile2 As String = Me.tempFolder & "\" & Me.BackedupLogName
-            If IO.File.Exists(backupfile1) Then
-                IO.File.Delete(backupfile1)
+            Dim tempBakFile As String = Me.tempFolder & "\" & Me.BackedFileName
+            Dim tempTrnFile As String = Me.tempFolder & "\" & Me.BackedupLogName
+            If IO.File.Exists(tempBakFile) Then
+                IO.File.Delete(tempBakFile)
             End If
-            If IO.File.Exists(backupfile2) Then
-                IO.File.Delete(backupfile2)
+            If IO.File.Exists(tempTrnFile) Then
+                IO.File.Delete(tempTrnFile)
             End If
         Catch ex As Exception
         End Try
