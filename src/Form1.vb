@@ -521,31 +521,28 @@ Public Class Form1
 
     Public Sub backupStarter()
         Try
-            Dim tempXMLCheck As New Chilkat.Xml
-            tempXMLCheck.LoadXmlFile(AppDomain.CurrentDomain.BaseDirectory() & "\Bin\Config\database.xml")
-            Dim returnedXmlNode As Chilkat.Xml = tempXMLCheck.FirstChild
+            Dim databaseXML As New Chilkat.Xml
+            databaseXML.LoadXmlFile(AppDomain.CurrentDomain.BaseDirectory() & "\Bin\Config\database.xml")
+            Dim returnedXmlNode As Chilkat.Xml = databaseXML.FirstChild
             Do Until returnedXmlNode Is Nothing
                 If doftpnow.IsAlive = True Then doftpnow.Join()
                 dbIsSimple = False
-                Dim tempdbName As String
-                tempdbName = ""
-                tempdbName = returnedXmlNode.GetChildContent("name")
-                dbName = decrypt(tempdbName)
+                Dim encryptedDbName As String
+                encryptedDbName = returnedXmlNode.GetChildContent("name")
+                dbName = decrypt(encryptedDbName)
                 pathforbackup = Me.backupDirectory & "\" & dbName
 
                 Dim dirInfo As DirectoryInfo
-                Dim temppathforbackup As String
-                temppathforbackup = pathforbackup
-                dirInfo = New DirectoryInfo(temppathforbackup)
+                dirInfo = New DirectoryInfo(pathforbackup)
                 If (dirInfo.Exists = False) Then
                     dirInfo.Create()
                 End If
 
-                Dim returnString As String
-                returnString = checkRecoveryMode(dbName)
-                If (returnString.Contains("SIMPLE")) Then
+                Dim recoveryModel As String
+                recoveryModel = checkRecoveryMode(dbName)
+                If (recoveryModel.Contains("SIMPLE")) Then
                     dbIsSimple = True
-                ElseIf (returnString.Contains("FULL")) Then
+                ElseIf (recoveryModel.Contains("FULL")) Then
                     dbIsSimple = False
                 End If
                 dobackup = New Thread(AddressOf backupscript)
@@ -775,26 +772,24 @@ Public Class Form1
 
     Public Function checkRecoveryMode(ByVal checkdbName As String)
         Try
-            Dim varsqlConnection As String = Me.connectionstring
-            Dim returnString As String
-            returnString = "SELECT DATABASEPROPERTYEX(@dbName,'Recovery')"
+            Dim sqlRecovery As String
+            sqlRecovery = "SELECT DATABASEPROPERTYEX(@dbName,'Recovery')"
             Dim sqlConn As New SqlConnection()
-            Dim Command As New SqlCommand
-            sqlConn.ConnectionString = varsqlConnection
+            Dim command As New SqlCommand
+            sqlConn.ConnectionString = Me.connectionstring
             sqlConn.Open()
-            Command.Connection = sqlConn
-            Command.CommandText = returnString
-            Command.Parameters.AddWithValue("@dbName", checkdbName)
-            Dim counter As Integer = 0
+            command.Connection = sqlConn
+            command.CommandText = sqlRecovery
+            command.Parameters.AddWithValue("@dbName", checkdbName)
             Try
-                Dim READER As SqlDataReader
-                Dim recoveryMod As String = ""
-                READER = Command.ExecuteReader()
-                Do While READER.Read()
-                    recoveryMod = READER.Item(0).ToString()
+                Dim reader As SqlDataReader
+                Dim recoveryModel As String = ""
+                reader = command.ExecuteReader()
+                Do While reader.Read()
+                    recoveryModel = reader.Item(0).ToString()
                 Loop
                 sqlConn.Close()
-                Return recoveryMod
+                Return recoveryModel
             Catch ex As Exception
                 sqlConn.Close()
                 Return False
