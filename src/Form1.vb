@@ -580,32 +580,18 @@ Public Class Form1
             workGB = New gbBackupDelegate(AddressOf backupGBControler)
             Me.Invoke(work, New Object() {"Backup Started for " & dbName})
             Me.Invoke(workGB, New Object() {True})
-            Dim ParseDate As String
-            Dim backupDay As String = DateTime.Now.Day
-            Dim backupMonth As Integer = DateTime.Now.Month
-            Dim backupYear As Integer = DateTime.Now.Year
-            Dim backupHour As Integer = DateTime.Now.Hour
-            Dim backupMinute As Integer = DateTime.Now.Minute
-            Dim backupSecond As Integer = DateTime.Now.Second
-            Dim currentBackupTime As New DateTime(backupYear, backupMonth, backupDay, backupHour, backupMinute, backupSecond)
-            ParseDate = currentBackupTime.ToString("MMMddyyyy_HHmmss")
-            Dim varDbName As String
-            Dim varCurDate As String
-            Dim varCurTime As String
-            varCurDate = backupMonth.ToString + backupDay.ToString + backupYear.ToString
-            varCurTime = backupHour.ToString + backupMinute.ToString
-            varDbName = varCurDate + "_" + varCurTime
-            Dim varsqlConnection As String = Me.connectionstring
-            Dim sqlConn As SqlConnection = New SqlConnection(varsqlConnection)
+            Dim backupTimestamp As String
+            backupTimestamp = DateTime.Now.ToString("MMMddyyyy_HHmmss")
+            Dim sqlConn As SqlConnection = New SqlConnection(Me.connectionstring)
             Dim cmdFull As New SqlCommand
             cmdFull.CommandTimeout = 0
             Dim cmdTrans As New SqlCommand
             cmdTrans.CommandTimeout = 0
             Dim sqlBackUp As String = "BACKUP DATABASE @dbName TO DISK = @backupFile WITH NOFORMAT, NOINIT, NAME = @backupName, SKIP, NOREWIND, NOUNLOAD, STATS = 10"
             Dim sqlBackupLog As String = "BACKUP LOG @dbName TO DISK = @logFile"
-            Me.BackedFileName = dbName & "_" & ParseDate & ".bak"
-            Me.BackedupLogName = dbName & "_" & ParseDate & ".trn"
-            Me.BackedFileNameShort = dbName & "_" & ParseDate & "_esb"
+            Me.BackedFileName = dbName & "_" & backupTimestamp & ".bak"
+            Me.BackedupLogName = dbName & "_" & backupTimestamp & ".trn"
+            Me.BackedFileNameShort = dbName & "_" & backupTimestamp & "_esb"
             Dim startfullBackupString As String = "Starting Backup..." & vbNewLine & vbNewLine & Me.lineNumber.ToString + ". " + "Database " & dbName & ":" + "   " & "Backup Starting" & " - " & DateTime.Now.Month.ToString & "/" & DateTime.Now.Day.ToString & "/" & DateTime.Now.Year.ToString & " " & DateTime.Now.Hour.ToString & ":" & DateTime.Now.Minute.ToString & ":" & DateTime.Now.Second.ToString
             Dim fstream As StreamWriter
             Try
@@ -618,12 +604,12 @@ Public Class Form1
             cmdFull.Connection = sqlConn
             cmdFull.CommandText = sqlBackUp
             cmdFull.Parameters.AddWithValue("@dbName", dbName)
-            cmdFull.Parameters.AddWithValue("@backupFile", tempFolder & "\" & dbName & "_" & ParseDate & ".bak")
+            cmdFull.Parameters.AddWithValue("@backupFile", tempFolder & "\" & dbName & "_" & backupTimestamp & ".bak")
             cmdFull.Parameters.AddWithValue("@backupName", dbName & "-Full Database Backup")
             cmdTrans.Connection = sqlConn
             cmdTrans.CommandText = sqlBackupLog
             cmdTrans.Parameters.AddWithValue("@dbName", dbName)
-            cmdTrans.Parameters.AddWithValue("@logFile", tempFolder & "\" & dbName & "_" & ParseDate & ".trn")
+            cmdTrans.Parameters.AddWithValue("@logFile", tempFolder & "\" & dbName & "_" & backupTimestamp & ".trn")
             sqlConn.FireInfoMessageEventOnUserErrors = True
             Try
 
@@ -642,12 +628,11 @@ Public Class Form1
                 Me.Invoke(workInfo, New Object() {"Backup Completed Successfully."})
                 Me.Invoke(workGB, New Object() {False})
                 Me.SaveTextToFile("Backup Completed Successfully - " + DateTime.Now.Month.ToString + "/" + DateTime.Now.Day.ToString + "/" + DateTime.Now.Year.ToString + " " + DateTime.Now.Hour.ToString + ":" + DateTime.Now.Minute.ToString + ":" + DateTime.Now.Second.ToString)
-                Dim tempStringCut As String = dbName
-                Dim tempStringDbName As String = dbName
-                If tempStringCut.Length >= 40 Then
-                    tempStringDbName = tempStringCut.Remove(40) + "..."
+                Dim shortDbName As String = dbName
+                If dbName.Length >= 40 Then
+                    shortDbName = dbName.Remove(40) + "..."
                 End If
-                dbArraryList.Add(tempStringDbName + " completed succsessfully.")
+                dbArraryList.Add(shortDbName + " completed succsessfully.")
                 If Me.useCompression = True Then
                     If Me.encryption = True Then
                         Me.Invoke(work, New Object() {"Compressing and Encrypting .bak files for " & dbName & vbNewLine & "     This process can take upto 50 minutes to complete. "})
@@ -719,12 +704,11 @@ Public Class Form1
                 SaveTextToFile(sqlEx.Message & " ")
                 SaveEmailLog(dbName, False, False)
                 SaveHistory(dbName, False, "Full Backup", sqlEx.Message)
-                Dim tempStringCut As String = dbName
-                Dim tempStringDbName As String = dbName
-                If tempStringCut.Length >= 40 Then
-                    tempStringDbName = tempStringCut.Remove(40) + "..."
+                Dim shortDbName As String = dbName
+                If dbName.Length >= 40 Then
+                    shortDbName = dbName.Remove(40) + "..."
                 End If
-                dbArraryList.Add(tempStringDbName + " failed to completed.")
+                dbArraryList.Add(shortDbName + " failed to completed.")
                 Me.Invoke(workGB, New Object() {False})
                 Me.Invoke(work, New Object() {vbNewLine})
                 Me.Invoke(work, New Object() {vbNewLine})
