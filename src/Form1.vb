@@ -51,7 +51,7 @@ Public Class Form1
     Private BackedupLogName As String
     Private currentTime As DateTime = DateTime.Now
     Private lineNumber As Int16 = 1
-    Private dbArraryList As New ArrayList
+    Private dbResultList As New ArrayList
     Private threadCount As Integer
 
     Private dozipnow As New Thread(AddressOf zipme)
@@ -334,9 +334,9 @@ Public Class Form1
 
     Public Sub infoUpdateWindow(ByVal status As String)
         Try
-            Dim currentTextLength As String
-            currentTextLength = Me.tbInfoWindow.Text
-            If String.IsNullOrEmpty(currentTextLength) Then
+            Dim currentText As String
+            currentText = Me.tbInfoWindow.Text
+            If String.IsNullOrEmpty(currentText) Then
                 Me.tbInfoWindow.Text = status
             Else
                 Me.tbInfoWindow.Text = Me.tbInfoWindow.Text & vbNewLine & status
@@ -349,7 +349,7 @@ Public Class Form1
         End Try
     End Sub
 
-    Public Sub backupGBControler(ByVal onOff As Boolean)
+    Public Sub backupGBController(ByVal onOff As Boolean)
         Try
             If onOff = True Then
                 Me.lblDbName.Text = dbName
@@ -394,7 +394,7 @@ Public Class Form1
             Dim tempOutPut As String = ""
             Dim element As Object
             Dim tempDelegate As InfoDelegate
-            For Each element In dbArraryList
+            For Each element In dbResultList
                 tbInfoWindow.Text = tempOutPut & element & vbNewLine
                 tempOutPut = tbInfoWindow.Text
             Next
@@ -577,7 +577,7 @@ Public Class Form1
             Dim work As InfoDelegate
             work = New InfoDelegate(AddressOf infoUpdateWindow)
             Dim workGB As gbBackupDelegate
-            workGB = New gbBackupDelegate(AddressOf backupGBControler)
+            workGB = New gbBackupDelegate(AddressOf backupGBController)
             Me.Invoke(work, New Object() {"Backup Started for " & dbName})
             Me.Invoke(workGB, New Object() {True})
             Dim backupTimestamp As String
@@ -632,7 +632,7 @@ Public Class Form1
                 If dbName.Length >= 40 Then
                     shortDbName = dbName.Remove(40) + "..."
                 End If
-                dbArraryList.Add(shortDbName + " completed succsessfully.")
+                dbResultList.Add(shortDbName + " completed succsessfully.")
                 If Me.useCompression = True Then
                     If Me.encryption = True Then
                         Me.Invoke(work, New Object() {"Compressing and Encrypting .bak files for " & dbName & vbNewLine & "     This process can take upto 50 minutes to complete. "})
@@ -708,7 +708,7 @@ Public Class Form1
                 If dbName.Length >= 40 Then
                     shortDbName = dbName.Remove(40) + "..."
                 End If
-                dbArraryList.Add(shortDbName + " failed to completed.")
+                dbResultList.Add(shortDbName + " failed to completed.")
                 Me.Invoke(workGB, New Object() {False})
                 Me.Invoke(work, New Object() {vbNewLine})
                 Me.Invoke(work, New Object() {vbNewLine})
