@@ -176,7 +176,6 @@ Public Class Form1
             Dim smtpSendto As String
             Dim smtpSSL As String
             Dim settingsXML As New Chilkat.Xml
-            Dim decryptXML As New Chilkat.Xml
             settingsXML.LoadXmlFile(settingsPath)
             Dim returnedXmlNode As Chilkat.Xml = settingsXML.GetChildWithTag("mailsettings")
             smtpServerText = returnedXmlNode.GetChildContent("smtpserver")
@@ -232,7 +231,6 @@ Public Class Form1
             Dim ftpFolder As String
 
             Dim settingsXML As New Chilkat.Xml
-            Dim decryptXML As New Chilkat.Xml
             settingsXML.LoadXmlFile(settingsPath)
 
             Dim returnedXmlNode As Chilkat.Xml = settingsXML.GetChildWithTag("ftpsettings")
@@ -806,7 +804,6 @@ Public Class Form1
 
     Public Function SaveTextToFile(ByVal strData As String) As Boolean
         Try
-            Dim bAns As Boolean = False
             Dim objReader As StreamReader
             Dim currentText As String
             currentText = ""
@@ -816,7 +813,6 @@ Public Class Form1
                 objReader.Close()
             Catch ex As Exception
             End Try
-            bAns = False
             Dim objWriter As StreamWriter
             Try
                 objWriter = New StreamWriter(Me.pathforbackup & "\" & Me.BackedFileNameShort & ".txt")
@@ -825,7 +821,7 @@ Public Class Form1
                 Me.lineNumber = Me.lineNumber + 1
             Catch ex As Exception
             End Try
-            Return bAns
+            Return False
         Catch ex As Exception
         End Try
     End Function
@@ -937,7 +933,6 @@ Public Class Form1
     Public Sub updateSQLlog()
         Try
             Dim varSqlConection As String = "Data Source= " & datasource & ";Initial Catalog=" & dbName & ";User ID=sa;Password=SA_PASSWORD_PLACEHOLDER"
-            Dim sqlConHistory As SqlCommand = New SqlCommand
             Dim sqlCommandString As String = "update dbo.[Script Task] set [Last Run Result]='0', [Last Run Exception]= NULL, [Last Run Date]=GETDATE(), [Current Status]='0'where [Script Name] ='task-database-backup-full'"
             Dim sqlConn As SqlConnection = New SqlConnection(varSqlConection)
             Dim command As New SqlCommand()
@@ -959,7 +954,6 @@ Public Class Form1
     Public Sub updateSQLlogIncremental()
         Try
             Dim varSqlConection As String = "Data Source= " & datasource & ";Initial Catalog=" & dbName & ";User ID=sa;Password=SA_PASSWORD_PLACEHOLDER"
-            Dim sqlConHistory As SqlCommand = New SqlCommand
             Dim sqlCommandString As String = "update dbo.[Script Task] set [Last Run Result]='0', [Last Run Exception]= NULL, [Last Run Date]=GETDATE(), [Current Status]='0'where [Script Name] ='task-database-backup-incremental'"
             Dim sqlConn As SqlConnection = New SqlConnection(varSqlConection)
             Dim command As New SqlCommand()
@@ -1082,10 +1076,8 @@ Public Class Form1
                 zip.EncryptKeyLength = 256
                 zip.SetPassword(Me.encryptPass)
             End If
-            Dim recurse As Boolean
-            recurse = True
-            zip.AppendFiles(Me.tempFolder & "/" & Me.BackedFileName, recurse)
-            zip.AppendFiles(Me.tempFolder & "/" & Me.BackedupLogName, recurse)
+            zip.AppendFiles(Me.tempFolder & "/" & Me.BackedFileName, True)
+            zip.AppendFiles(Me.tempFolder & "/" & Me.BackedupLogName, True)
             success = zip.WriteZipAndClose()
             If Not success Then
                 SaveErrorLog("Compress/Encrypt Component", "Failed to run compress or encrypt", zip.LastErrorText)
@@ -1157,9 +1149,9 @@ Public Class Form1
 
     Private Sub copyDir()
         Try
-            Dim copyresult As String
+            Dim copyresult As Boolean
             copyresult = CopyDirectory(Me.backupDirectory, Me.backupMoveto)
-            If (copyresult = "True") Then
+            If copyresult Then
                 Me.SaveTextToFile("Finished Cloning Backup Folder - " + Me.currentTime.Date.ToString + "  " + DateTime.Now.Month.ToString + "/" + DateTime.Now.Day.ToString + "/" + DateTime.Now.Year.ToString + " " + DateTime.Now.Hour.ToString + ":" + DateTime.Now.Minute.ToString + ":" + DateTime.Now.Second.ToString)
             Else
                 Me.SaveTextToFile("Cloning Backup Folder FAILED - " + Me.currentTime.Date.ToString + "  " + DateTime.Now.Month.ToString + "/" + DateTime.Now.Day.ToString + "/" + DateTime.Now.Year.ToString + " " + DateTime.Now.Hour.ToString + ":" + DateTime.Now.Minute.ToString + ":" + DateTime.Now.Second.ToString)
@@ -1170,8 +1162,7 @@ Public Class Form1
 
     Public Sub emailSender()
         Try
-            Dim emailBody As String = ""
-            emailBody = "Daily Backup report from: " + Environment.MachineName
+            Dim emailBody As String = "Daily Backup report from: " + Environment.MachineName
             emailBody = emailBody + vbNewLine & "OS: " + Environment.OSVersion.ToString + vbNewLine & vbNewLine & "Status Report" & vbNewLine & vbNewLine
             Dim appDirectoryPath As String = AppDomain.CurrentDomain.BaseDirectory
             Dim emailLogPath As String = appDirectoryPath & "Bin\Temp\emailLog.txt"
@@ -1238,7 +1229,7 @@ Public Class Form1
     End Sub
 
     Private Function SaveHistory(ByVal dbName As String, ByVal dbStatus As Boolean, ByVal backupType As String, ByVal details As String) As Boolean
-        Dim time As New DateTime(Now.Ticks)
+        Dim time As DateTime = Now
         Dim appDirectoryPath As String = AppDomain.CurrentDomain.BaseDirectory
         Dim historyLogPath As String = appDirectoryPath & "Bin\Logs\History.xml"
         Dim configFile As New IO.FileInfo(historyLogPath)
@@ -1306,12 +1297,8 @@ Public Class Form1
                 ftp.Disconnect()
                 Exit Sub
             End If
-            Dim localFilePath As String
-            Dim remoteFilename As String
-            localFilePath = Me.ftpFileToSend
-            remoteFilename = Me.ftpRemoteFilename
             Try
-                success = ftp.PutFile(localFilePath, remoteFilename)
+                success = ftp.PutFile(Me.ftpFileToSend, Me.ftpRemoteFilename)
                 If success = False Then
                     SaveErrorLog("FTP Component", "Transfer failed", ftp.LastErrorText)
                     ftp.Disconnect()
