@@ -830,8 +830,8 @@ Public Class Form1
         Try
             Dim appDirectoryPath As String = AppDomain.CurrentDomain.BaseDirectory
             Dim emailLogPath As String = appDirectoryPath & "Bin\Temp\emailLog.txt"
-            Dim configFile As New IO.FileInfo(emailLogPath)
-            If configFile.Exists Then
+            Dim emailLogFile As New IO.FileInfo(emailLogPath)
+            If emailLogFile.Exists Then
                 Dim objReader As StreamReader
                 Dim currentText As String
                 currentText = ""
@@ -865,7 +865,7 @@ Public Class Form1
                 Catch ex As Exception
                 End Try
             End If
-            If Not configFile.Exists Then
+            If Not emailLogFile.Exists Then
                 Dim objWriter As New StreamWriter(emailLogPath)
                 If incremental = True Then
                     If success = True Then
@@ -890,8 +890,8 @@ Public Class Form1
         Try
             Dim appDirectoryPath As String = AppDomain.CurrentDomain.BaseDirectory
             Dim errorLogPath As String = appDirectoryPath & "Bin\Logs\errorLog.xml"
-            Dim configFile As New IO.FileInfo(errorLogPath)
-            If configFile.Exists Then
+            Dim errorLogFile As New IO.FileInfo(errorLogPath)
+            If errorLogFile.Exists Then
                 Try
                     Dim mySettingsXML As New Chilkat.Xml
                     mySettingsXML.LoadXmlFile(errorLogPath)
@@ -904,7 +904,7 @@ Public Class Form1
                 Catch
                 End Try
             End If
-            If Not configFile.Exists Then
+            If Not errorLogFile.Exists Then
                 Try
                     Dim mySettingsXML As New Chilkat.Xml
                     mySettingsXML.Tag = "errorlog"
@@ -1232,8 +1232,8 @@ Public Class Form1
         Dim time As DateTime = Now
         Dim appDirectoryPath As String = AppDomain.CurrentDomain.BaseDirectory
         Dim historyLogPath As String = appDirectoryPath & "Bin\Logs\History.xml"
-        Dim configFile As New IO.FileInfo(historyLogPath)
-        If configFile.Exists Then
+        Dim historyLogFile As New IO.FileInfo(historyLogPath)
+        If historyLogFile.Exists Then
             Try
                 Dim mySettingsXML As New Chilkat.Xml
                 mySettingsXML.LoadXmlFile(historyLogPath)
@@ -1249,7 +1249,7 @@ Public Class Form1
             Catch ex As Exception
             End Try
         End If
-        If Not configFile.Exists Then
+        If Not historyLogFile.Exists Then
             Try
                 Dim mySettingsXML As New Chilkat.Xml
                 mySettingsXML.Tag = "backup"
