@@ -1,4 +1,4 @@
-' Jobs 2, 3, 4 and 6: backups through the SQL Server stand-in, compression and encryption, the move and the clean-up.
+' Backups through the SQL Server stand-in, compression and encryption, the move and the clean-up.
 Imports Ionic.Zip
 
 Public Class BackupTests

@@ -1,4 +1,4 @@
-' Jobs 5, 7 and 8: FTP upload, carbon copy and the email report, with Debian's FTP and SMTP servers.
+' FTP upload, carbon copy and the email report, with Debian's FTP and SMTP servers.
 Public Class DeliveryTests
     <Fact>
     Public Sub FtpUploadsTheBackupFilesByteForByte()

@@ -1,4 +1,4 @@
-' Jobs 1 and 9: the window starts, shows the settings summary, and closes.
+' The window starts, shows the settings summary, and closes.
 Public Class StartTests
     <Fact>
     Public Sub SummaryShowsDecryptedServerLoginAndStates()
