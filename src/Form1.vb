@@ -151,7 +151,7 @@ Public Class Form1
             Me.daysToKeepDB = returnedXmlNode.GetChildContent("daystokeepdb")
             Me.daysToKeepLog = returnedXmlNode.GetChildContent("daystokeeplog")
             Me.backupStart = returnedXmlNode.GetChildContent("startfullbackups")
-            Me.carbonCopy = (returnedXmlNode.GetChildContent("carboncopy"))
+            Me.carbonCopy = returnedXmlNode.GetChildContent("carboncopy")
             Me.backupMoveto = returnedXmlNode.GetChildContent("backupmoveto")
             Me.tempFolder = returnedXmlNode.GetChildContent("tempfolder")
             Me.runIncremental = returnedXmlNode.GetChildContent("incremental")
