@@ -602,12 +602,12 @@ Public Class Form1
             cmdFull.Connection = sqlConn
             cmdFull.CommandText = sqlBackUp
             cmdFull.Parameters.AddWithValue("@dbName", dbName)
-            cmdFull.Parameters.AddWithValue("@backupFile", tempFolder & "\" & dbName & "_" & backupTimestamp & ".bak")
+            cmdFull.Parameters.AddWithValue("@backupFile", tempFolder & "\" & Me.BackedFileName)
             cmdFull.Parameters.AddWithValue("@backupName", dbName & "-Full Database Backup")
             cmdTrans.Connection = sqlConn
             cmdTrans.CommandText = sqlBackupLog
             cmdTrans.Parameters.AddWithValue("@dbName", dbName)
-            cmdTrans.Parameters.AddWithValue("@logFile", tempFolder & "\" & dbName & "_" & backupTimestamp & ".trn")
+            cmdTrans.Parameters.AddWithValue("@logFile", tempFolder & "\" & Me.BackedupLogName)
             sqlConn.FireInfoMessageEventOnUserErrors = True
             Try
 
